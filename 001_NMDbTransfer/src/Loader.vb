@@ -203,7 +203,7 @@ Public Class Loader
 
         ' This must match the condition in Execute, which also requires the SQL host to be this
         ' machine.
-        If m.Archiving IsNot Nothing AndAlso m.Archiving.Present AndAlso _o.ApplyArchivingRegistry AndAlso m.ModeEnum = PackageMode.Native AndAlso _o.LoadArchive Then
+        If m.Archiving IsNot Nothing AndAlso m.Archiving.Present AndAlso _o.ApplyArchivingRegistry AndAlso m.ModeEnum = PackageManifest.PackageMode.WholeDatabase AndAlso _o.LoadArchive Then
             If t.Info.IsLocalHost Then
                 result.Lines.Add("Archiving registry values written to this machine: LastArchivedDate=" & m.Archiving.LastArchivedDate & " LastArchivedPK=" & m.Archiving.LastArchivedPK & " ArchivePeriodMonths=" & m.Archiving.ArchivePeriodMonths)
             Else
@@ -325,7 +325,7 @@ Public Class Loader
 
             ' Only written when the SQL host is this machine, because the registry written is the
             ' local one.
-            If m.Archiving IsNot Nothing AndAlso m.Archiving.Present AndAlso _o.ApplyArchivingRegistry AndAlso m.ModeEnum = PackageMode.Native AndAlso _o.LoadArchive AndAlso t.Info.IsLocalHost Then
+            If m.Archiving IsNot Nothing AndAlso m.Archiving.Present AndAlso _o.ApplyArchivingRegistry AndAlso m.ModeEnum = PackageManifest.PackageMode.WholeDatabase AndAlso _o.LoadArchive AndAlso t.Info.IsLocalHost Then
                 Dim rs = RegistryDiscovery.Read()
                 Dim lad = PackageManifest.ParseIso(m.Archiving.LastArchivedDate)
                 Dim archName = If(String.IsNullOrWhiteSpace(_o.ArchiveDatabaseName), m.Archiving.ArchivingDatabase, _o.ArchiveDatabaseName)

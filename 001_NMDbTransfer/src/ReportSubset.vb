@@ -128,7 +128,7 @@ Public Class ReportSubset
 
         For Each shard In shards
             Select Case shard.Kind
-                Case ShardDiscovery.ShardKind.MessageArchive, ShardDiscovery.ShardKind.SensorArchive
+                Case ShardDiscovery.ShardKind.CallArchive, ShardDiscovery.ShardKind.SensorShard
                     ' Archive shards whose range does not intersect the dates are dropped. The
                     ' ones kept are filtered on Time_Received like MessageDatas.
                     If shard.Intersects(dateFrom, dateTo) Then

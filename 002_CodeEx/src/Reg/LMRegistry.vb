@@ -10,7 +10,7 @@ Namespace Reg
 ''' class.
 ''' </summary>
 Public MustInherit Class ReglmwithSite
-    Inherits RegLm
+    Inherits LMRegistry
     Implements Encryption.ISiteNameHolder
     ''' <summary>
     ''' This only takes effect where data annotations are validated. Registry reads ignore it.
@@ -67,7 +67,7 @@ End Class
 ''' are held in dictObj and dictEcrypt until SaveAll.
 ''' </summary>
 Public MustInherit Class LMRegistry
-
+    Implements STypes.TDWrapper.IActionDoer
 
     Protected MustOverride ReadOnly Property RegPath As String
 
@@ -75,7 +75,11 @@ Public MustInherit Class LMRegistry
 
 
     End Sub
-    Private Function GetDecyptval(KeyName As String) As String
+    Protected Overridable Function GetEncryptedBytes(value As String) As Byte()
+        Dim sout As String = ""
+        Return SolvoTra.EncryptAsByte(value, sout, "")
+    End Function
+    Protected Overridable Function DecryptFromReg(KeyName As String) As String
         Try
             ' Any failure, such as no access or a value that is not binary, returns an empty
             ' string.
@@ -91,14 +95,14 @@ Public MustInherit Class LMRegistry
     End Function
     Protected Function GetEncrypted(<CallerMemberName> Optional prop As String = Nothing) As String
         If ShouldWrite = True Then
-            Return GetDecyptval(prop)
+            Return DecryptFromReg(prop)
         Else
 
 
             ' The first read is cached. Later reads return the cached text even if the registry
             ' changes.
             If Not (dictEcrypt.ContainsKey(prop)) Then
-                dictEcrypt.Add(prop, GetDecyptval(prop))
+                dictEcrypt.Add(prop, DecryptFromReg(prop))
             End If
             Return dictEcrypt(prop)
         End If
@@ -271,8 +275,7 @@ Public MustInherit Class LMRegistry
 
             Exit Sub
         End If
-        Dim sout As String = ""
-        Dim b() As Byte = SolvoTra.EncryptAsByte(Value, sout, "")
+        Dim b() As Byte = GetEncryptedBytes(Value)
         Dim reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
 
         reg.SetValue(prop, b)
@@ -353,8 +356,7 @@ Public MustInherit Class LMRegistry
 
         For Each ss In dictEcrypt.Keys
 
-            Dim sout As String = ""
-            Dim b() As Byte = SolvoTra.EncryptAsByte(dictEcrypt(ss), sout, "")
+            Dim b() As Byte = GetEncryptedBytes(dictEcrypt(ss))
             If b IsNot Nothing Then
                 Registry.LocalMachine.CreateSubKey(RegPath).SetValue(ss, b)
             Else
@@ -363,6 +365,28 @@ Public MustInherit Class LMRegistry
 
         Next
     End Sub
+
+    ''' <summary>
+    ''' Reads every property that ShouldRead allows through its getter, so in cached mode all values
+    ''' are loaded from the registry at once.
+    ''' </summary>
+    Public Overridable Sub ReadAll()
+        STypes.Discover.GetWrapper(Me.GetType).ActionAllProperties(Me, Me, RW.Read)
+    End Sub
+
+    Protected Overridable ReadOnly Property ShouldRead(sprop As String) As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Sub ActionObject(pd As ComponentModel.PropertyDescriptor, obj As Object, actionType As Object) Implements STypes.TDWrapper.IActionDoer.ActionObject
+        If actionType = RW.Read AndAlso ShouldRead(pd.Name) Then pd.GetValue(obj)
+    End Sub
 End Class
+
+Public Enum RW
+    Read
+End Enum
 
 End Namespace

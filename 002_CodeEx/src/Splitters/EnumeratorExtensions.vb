@@ -86,9 +86,10 @@ Public Class StartEndStringSplitter
                 Dim endind As Integer = ind
                 'look for the start
                 ind = s.IndexOf(_startChars)
-                If ind > -1 Then
-                    'get the messge from the start to the end
-                    Dim nba = _ba.RemoveStart1(ind + 1)
+                If ind > -1 AndAlso ind < endind Then
+                    'drop what comes before the start, then get the messge from the start through the end
+                    _ba.RemoveStart1(ind)
+                    Dim nba = _ba.RemoveStart1(endind - ind + _EndChars.Length)
                     If nba.Length >= _minlength Then l.Add(nba)
                 Else
                     'the end was before the start, so start right at the end char

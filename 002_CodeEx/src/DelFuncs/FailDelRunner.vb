@@ -1,0 +1,5 @@
+Namespace DelFuncs
+''' <summary>The type of IFormWithEXHandler.FailRunner; no member of it is called.</summary>
+Public Class FailDelRunner
+End Class
+End Namespace
