@@ -1,6 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.IO.Compression
 Imports System.Net
+Imports Microsoft.Win32
 Imports NMDbTransfer
 
 ''' <summary>Whole-database extract and native load against the SQL Server stand-in.</summary>
@@ -35,13 +36,25 @@ Public Class NativeTests
 
     <Fact>
     Public Sub NativeLoad_OverExistingKeepsTheTargetsMachineConfiguration()
-        Dim pkg = WholePackage("native")
+        Registry.LocalMachine.DeleteSubKeyTree(RegistryDiscovery.KeyPath, False)
+        Dim pkg As String
+        Try
+            Using log As New RunLog("test")
+                RegistryDiscovery.WriteArchiving(RegistryView.Registry64, "NotifyMeArchive", 6, 77, #3/1/2021#, log)
+            End Using
+            pkg = WholePackage("native")
+            Assert.Equal(77L, Loader.ReadManifest(pkg).Archiving.LastArchivedPK)
+        Finally
+            Registry.LocalMachine.DeleteSubKeyTree(RegistryDiscovery.KeyPath, False)
+        End Try
         Dim names = {"--package", pkg, "--live-name", "NatCopy", "--archive-name", "NatArc"}
         Dim r = _f.Cli({"load"}.Concat(names).ToArray())
         Assert.True(r.Item1 = 0, r.Item2)
         Assert.Equal(4L, CLng(_f.Scalar("NatCopy", "SELECT COUNT_BIG(*) FROM [MessageDatas]")))
         Assert.EndsWith("/Data/NatCopy.mdf", _f.Target().GetDatabaseInfo("NatCopy").Files(0).PhysicalName)
         Assert.True(_f.Target().GetDatabaseInfo("NatArc").Exists)
+        Assert.Equal("NatArc", RegistryDiscovery.Read().ArchivingDatabase)
+        Registry.LocalMachine.DeleteSubKeyTree(RegistryDiscovery.KeyPath, False)
 
         _f.Scalar("NatCopy", "INSERT INTO NMConnections (Host) VALUES (N'target-pc:7000')")
         Dim plan = _f.Cli({"load", "--plan"}.Concat(names).ToArray())
@@ -116,6 +129,21 @@ Public Class NativeTests
         Finally
             other.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ServiceControl_ClosesNotifyMeProcesses()
+        Dim exe = Path.Combine(_f.DataDir, "NotifyMe")
+        Directory.CreateDirectory(_f.DataDir)
+        File.Copy("/bin/sleep", exe, True)
+        Using p = Diagnostics.Process.Start(exe, "60"), log As New RunLog("test")
+            Dim lines As New List(Of String)
+            AddHandler log.LineWritten, Sub(l) lines.Add(l.Text)
+            Call New ServiceControl(log).CloseApplications(0)
+            Assert.True(p.WaitForExit(5000))
+            Assert.Contains($"Closing NotifyMe (PID {p.Id})", lines)
+            Assert.Contains("Applications closed", lines)
+        End Using
     End Sub
 
     <Fact>
