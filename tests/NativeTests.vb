@@ -36,34 +36,31 @@ Public Class NativeTests
 
     <Fact>
     Public Sub NativeLoad_OverExistingKeepsTheTargetsMachineConfiguration()
-        Registry.LocalMachine.DeleteSubKeyTree(RegistryDiscovery.KeyPath, False)
-        Dim pkg As String
         Try
             Using log As New RunLog("test")
                 RegistryDiscovery.WriteArchiving(RegistryView.Registry64, "NotifyMeArchive", 6, 77, #3/1/2021#, log)
             End Using
-            pkg = WholePackage("native")
+            Dim pkg = WholePackage("native")
             Assert.Equal(77L, Loader.ReadManifest(pkg).Archiving.LastArchivedPK)
+            Dim names = {"--package", pkg, "--live-name", "NatCopy", "--archive-name", "NatArc"}
+            Dim r = _f.Cli({"load"}.Concat(names).ToArray())
+            Assert.True(r.Item1 = 0, r.Item2)
+            Assert.Equal(4L, CLng(_f.Scalar("NatCopy", "SELECT COUNT_BIG(*) FROM [MessageDatas]")))
+            Assert.EndsWith("/Data/NatCopy.mdf", _f.Target().GetDatabaseInfo("NatCopy").Files(0).PhysicalName)
+            Assert.True(_f.Target().GetDatabaseInfo("NatArc").Exists)
+            Assert.Equal("NatArc", RegistryDiscovery.Read().ArchivingDatabase)
+
+            _f.Scalar("NatCopy", "INSERT INTO NMConnections (Host) VALUES (N'target-pc:7000')")
+            Dim plan = _f.Cli({"load", "--plan"}.Concat(names).ToArray())
+            Assert.Contains("NMConnections: target keeps 3 rows", plan.Item2)
+            r = _f.Cli({"load"}.Concat(names).ToArray())
+            Assert.True(r.Item1 = 0, r.Item2)
+            Assert.Contains("Machine config re-applied: NMConnections (3 rows)", r.Item2)
+            Assert.Contains("target-pc:7000", _f.Column("NatCopy", "SELECT Host FROM NMConnections"))
+            Assert.Single(Directory.GetFiles(Path.Combine(_f.DataDir, "Backup"), "NMDbTransfer_PRELOAD_NatCopy_*"))
         Finally
             Registry.LocalMachine.DeleteSubKeyTree(RegistryDiscovery.KeyPath, False)
         End Try
-        Dim names = {"--package", pkg, "--live-name", "NatCopy", "--archive-name", "NatArc"}
-        Dim r = _f.Cli({"load"}.Concat(names).ToArray())
-        Assert.True(r.Item1 = 0, r.Item2)
-        Assert.Equal(4L, CLng(_f.Scalar("NatCopy", "SELECT COUNT_BIG(*) FROM [MessageDatas]")))
-        Assert.EndsWith("/Data/NatCopy.mdf", _f.Target().GetDatabaseInfo("NatCopy").Files(0).PhysicalName)
-        Assert.True(_f.Target().GetDatabaseInfo("NatArc").Exists)
-        Assert.Equal("NatArc", RegistryDiscovery.Read().ArchivingDatabase)
-        Registry.LocalMachine.DeleteSubKeyTree(RegistryDiscovery.KeyPath, False)
-
-        _f.Scalar("NatCopy", "INSERT INTO NMConnections (Host) VALUES (N'target-pc:7000')")
-        Dim plan = _f.Cli({"load", "--plan"}.Concat(names).ToArray())
-        Assert.Contains("NMConnections: target keeps 3 rows", plan.Item2)
-        r = _f.Cli({"load"}.Concat(names).ToArray())
-        Assert.True(r.Item1 = 0, r.Item2)
-        Assert.Contains("Machine config re-applied: NMConnections (3 rows)", r.Item2)
-        Assert.Contains("target-pc:7000", _f.Column("NatCopy", "SELECT Host FROM NMConnections"))
-        Assert.Single(Directory.GetFiles(Path.Combine(_f.DataDir, "Backup"), "NMDbTransfer_PRELOAD_NatCopy_*"))
     End Sub
 
     <Fact>
