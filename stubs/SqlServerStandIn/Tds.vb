@@ -150,8 +150,7 @@ Public Class TdsIn
             Case "int" : Return BitConverter.ToInt32(b, 0)
             Case "bigint" : Return BitConverter.ToInt64(b, 0)
             Case "bit" : Return b(0) <> 0
-            Case "real" : Return If(len = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
-            Case "float" : Return If(len = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
+            Case "real", "float" : Return If(len = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
             Case "money"
                 Dim v = If(len = 4, CLng(BitConverter.ToInt32(b, 0)), (CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4))
                 Return CDec(v) / 10000D
