@@ -105,7 +105,9 @@ Public Class ProgramRulesTests
         Assert.True(s.Intersects(Nothing, #1/1/2023#))
         Assert.False(s.Intersects(Nothing, #12/31/2022#))
         Assert.True(s.Intersects(Nothing, Nothing))
-        Assert.True(New ShardDiscovery.Shard With {.RangeEnd = #1/1/2000#}.Intersects(#1/1/2020#, Nothing))
+        ' An unregistered shard, with only the end from its name, is ruled out by that end.
+        Assert.False(New ShardDiscovery.Shard With {.RangeEnd = #1/1/2000#}.Intersects(#1/1/2020#, Nothing))
+        Assert.True(New ShardDiscovery.Shard With {.RangeEnd = #1/1/2000#}.Intersects(#12/1/1999#, Nothing))
     End Sub
 
     <Fact>
@@ -126,6 +128,14 @@ Public Class ProgramRulesTests
         Assert.Equal("/srv/db/Old.mdf", over("NM"))
         Assert.Equal(SqlTarget.CombineHostPath("/srv/db", "Old_1.mdf"), over("NM2"))
         Assert.Equal("/srv/log/Old_log.ldf", over("NM_log"))
+
+        ' The existing data file is claimed by name by the second backup file, so the first gets a
+        ' new path that is not the claimed one.
+        Dim claimed As New SqlTarget.DatabaseInfo With {.Exists = True}
+        claimed.Files.Add(New SqlTarget.DbFile With {.LogicalName = "NM2", .PhysicalName = "/data/Old.mdf", .TypeDesc = "ROWS"})
+        Dim apart = NativeBackup.PlanMoves(files, claimed, "Old", info)
+        Assert.Equal("/data/Old_1.mdf", apart("NM"))
+        Assert.Equal("/data/Old.mdf", apart("NM2"))
     End Sub
 
     <Fact>

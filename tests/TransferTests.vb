@@ -154,4 +154,28 @@ Public Class TransferTests
             End Using
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SchemaScript_KeepsComputedColumnsAndIndexFilters()
+        Dim t = _f.Target()
+        Using log As New RunLog("test")
+            NativeBackup.CreateEmptyDatabase(t, "SchemaFrom", log)
+            NativeBackup.CreateEmptyDatabase(t, "SchemaTo", log)
+            Dim script As String
+            Using c = t.Open("SchemaFrom")
+                For Each stmt In {"CREATE TABLE [Q] ([Id] [int] NOT NULL, [Qty] [int] NULL, [Twice] AS ([Qty]*(2)) PERSISTED)",
+                                  "CREATE UNIQUE NONCLUSTERED INDEX [IX_Q_Twice] ON [Q] ([Twice] ASC) WHERE ([Qty] IS NOT NULL)"}
+                    Using cmd = c.CreateCommand() : cmd.CommandText = stmt : cmd.ExecuteNonQuery() : End Using
+                Next
+                script = SchemaScripter.BuildScript({New SchemaScripter(c).Script("Q")})
+            End Using
+            Using c = t.Open("SchemaTo")
+                SchemaScripter.RunScript(c, script, log)
+                Dim copy = New SchemaScripter(c).Script("Q")
+                Assert.Contains("[Twice] AS ([Qty]*(2)) PERSISTED", copy.CreateSql)
+                Assert.Equal({"Id", "Qty"}, copy.Columns)
+                Assert.Equal("CREATE UNIQUE NONCLUSTERED INDEX [IX_Q_Twice] ON [Q] ([Twice] ASC) WHERE ([Qty] IS NOT NULL);", copy.IndexSql.Single())
+            End Using
+        End Using
+    End Sub
 End Class

@@ -274,8 +274,9 @@ Public Class Loader
         End Using
         _log.Ok("All " & m.Entries.Count & " package entries verified")
 
-        ' The host staging folder, needed by the pre-load backup and by every native restore.
-        Dim hostFolder = ResolveHostFolder(t)
+        ' The host staging folder, needed by the pre-load backup and by every native restore; a
+        ' table package loaded with the pre-load backup skipped needs none.
+        Dim hostFolder = If(_o.SkipPreLoadBackup AndAlso DatabasesToLoad(m).All(Function(d) d.Kind <> "Native"), "", ResolveHostFolder(t))
         Dim sc As New ServiceControl(_log)
         Dim stagedFiles As New List(Of String)
 

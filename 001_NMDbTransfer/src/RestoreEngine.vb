@@ -249,12 +249,17 @@ Public Class NativeBackup
         ' Keys are compared case-insensitively. A repeated logical name overwrites the earlier
         ' entry.
         Dim moves As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        ' An existing file that a backup file claims by logical name is that file's alone.
+        Dim claimed = Function(x As SqlTarget.DbFile) files.Any(Function(f) String.Equals(x.LogicalName, f.LogicalName, StringComparison.OrdinalIgnoreCase))
+        ' Paths no further file may get: the claimed files' and each one planned below.
+        Dim taken As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        If existing IsNot Nothing AndAlso existing.Exists Then taken.UnionWith(existing.Files.Where(claimed).Select(Function(x) x.PhysicalName))
 
-        ' Reusable targets: the existing database's files of each kind.
+        ' Reusable targets: the existing database's unclaimed files of each kind.
         Dim reusableData = If(existing IsNot Nothing AndAlso existing.Exists,
-            existing.Files.Where(Function(f) f.TypeDesc = "ROWS").ToList(), New List(Of SqlTarget.DbFile)())
+            existing.Files.Where(Function(f) f.TypeDesc = "ROWS" AndAlso Not claimed(f)).ToList(), New List(Of SqlTarget.DbFile)())
         Dim reusableLog = If(existing IsNot Nothing AndAlso existing.Exists,
-            existing.Files.Where(Function(f) f.TypeDesc = "LOG").ToList(), New List(Of SqlTarget.DbFile)())
+            existing.Files.Where(Function(f) f.TypeDesc = "LOG" AndAlso Not claimed(f)).ToList(), New List(Of SqlTarget.DbFile)())
         Dim dataUsed = 0, logUsed = 0
 
         For Each f In files
@@ -270,24 +275,35 @@ Public Class NativeBackup
                 ' seen so far, gets the n-th existing ROWS file.
                 If dataUsed < reusableData.Count Then
                     moves(f.LogicalName) = reusableData(dataUsed).PhysicalName
+                    taken.Add(moves(f.LogicalName))
                 Else
-                    ' New data files go beside the first existing data file. When there is none,
+                    ' New data files go beside the first reusable data file. When there is none,
                     ' they go to the server's default data path.
                     Dim dir = If(reusableData.Count > 0, Path.GetDirectoryName(reusableData(0).PhysicalName), info.DefaultDataPath)
                     ' For example, with targetDbName "Sales" and no reusable files, the first data
-                    ' file becomes Sales.mdf and the third becomes Sales_2.mdf.
-                    moves(f.LogicalName) = SqlTarget.CombineHostPath(dir, targetDbName & If(dataUsed = 0, "", "_" & dataUsed) & ".mdf")
+                    ' file becomes Sales.mdf and the third becomes Sales_2.mdf. A taken name moves
+                    ' on to the next number.
+                    Dim n = dataUsed
+                    Do
+                        moves(f.LogicalName) = SqlTarget.CombineHostPath(dir, targetDbName & If(n = 0, "", "_" & n) & ".mdf")
+                        n += 1
+                    Loop Until taken.Add(moves(f.LogicalName))
                 End If
                 dataUsed += 1
             Else
                 If logUsed < reusableLog.Count Then
                     moves(f.LogicalName) = reusableLog(logUsed).PhysicalName
+                    taken.Add(moves(f.LogicalName))
                 Else
                     Dim dir = If(reusableLog.Count > 0, Path.GetDirectoryName(reusableLog(0).PhysicalName),
                                  If(String.IsNullOrWhiteSpace(info.DefaultLogPath), info.DefaultDataPath, info.DefaultLogPath))
                     ' For example, "Sales" gives Sales_log.ldf and then Sales_log1.ldf, with no
                     ' underscore before the number, unlike data files.
-                    moves(f.LogicalName) = SqlTarget.CombineHostPath(dir, targetDbName & "_log" & If(logUsed = 0, "", logUsed.ToString()) & ".ldf")
+                    Dim n = logUsed
+                    Do
+                        moves(f.LogicalName) = SqlTarget.CombineHostPath(dir, targetDbName & "_log" & If(n = 0, "", n.ToString()) & ".ldf")
+                        n += 1
+                    Loop Until taken.Add(moves(f.LogicalName))
                 End If
                 logUsed += 1
             End If

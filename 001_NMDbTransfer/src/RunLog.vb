@@ -92,12 +92,16 @@ Public Class RunLog
         Write(Level.Ok, text)
     End Sub
     Public Sub Warn(text As String)
-        WarnCount += 1 ' keep by-level tallies complete
+        SyncLock _lock
+            WarnCount += 1 ' keep by-level tallies complete
+        End SyncLock
         Write(Level.Warn, text)
     End Sub
     Public Sub [Error](text As String)
 
-        ErrorCount += 1 ' keep by-level tallies complete
+        SyncLock _lock
+            ErrorCount += 1 ' keep by-level tallies complete
+        End SyncLock
 
         Write(Level.Error, text)
     End Sub

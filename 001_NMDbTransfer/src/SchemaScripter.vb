@@ -40,21 +40,26 @@ Public Class SchemaScripter
  "       c.is_nullable AS IsNullable, c.collation_name AS CollationName, " & _
  "       CASE WHEN ic.column_id IS NULL THEN 0 ELSE 1 END AS IsIdentity, " & _
  "       CONVERT(bigint, ISNULL(ic.seed_value, 0)) AS IdentitySeed, CONVERT(bigint, ISNULL(ic.increment_value, 0)) AS IdentityIncrement, " & _
- "       dc.name AS DefaultName, dc.definition AS DefaultDefinition, c.is_computed AS IsComputed " & _
+ "       dc.name AS DefaultName, dc.definition AS DefaultDefinition, c.is_computed AS IsComputed, " & _
+ "       cc.definition AS ComputedDefinition, cc.is_persisted AS IsPersisted " & _
 "FROM sys.tables t " & _
 "JOIN sys.schemas s ON s.schema_id = t.schema_id " & _
 "JOIN sys.columns c ON c.object_id = t.object_id " & _
 "JOIN sys.types ty ON ty.user_type_id = c.user_type_id " & _
 "LEFT JOIN sys.identity_columns ic ON ic.object_id = c.object_id AND ic.column_id = c.column_id " & _
 "LEFT JOIN sys.default_constraints dc ON dc.parent_object_id = c.object_id AND dc.parent_column_id = c.column_id " & _
+"LEFT JOIN sys.computed_columns cc ON cc.object_id = c.object_id AND cc.column_id = c.column_id " & _
 "WHERE s.name = 'dbo' AND t.name = @t ORDER BY c.column_id"
             cmd.Parameters.AddWithValue("@t", table)
             Using r As SqlDataReader = cmd.ExecuteReader()
                 While r.Read()
-                    ' Computed columns are also left out of Columns, so they appear in neither the
-                    ' definition nor the column list.
-                    If CBool(r("IsComputed")) Then Continue While   ' computed columns are omitted (skip columns)
                     Dim colName As String = CStr(r("ColumnName"))
+                    ' Computed columns are scripted with their definition, so indexes and keys on
+                    ' them still find them, but are left out of Columns, as they take no data.
+                    If CBool(r("IsComputed")) Then
+                        columnDefs.Add("    " & BracketName(colName) & " AS " & CStr(r("ComputedDefinition")) & If(CBool(r("IsPersisted")), " PERSISTED", ""))
+                        Continue While
+                    End If
                     schema.Columns.Add(colName)
                     Dim isIdentity As Boolean = CInt(r("IsIdentity")) = 1
                     If isIdentity Then schema.HasIdentity = True
@@ -70,7 +75,7 @@ Public Class SchemaScripter
             ' type > 0 excludes heaps. Ordering by is_included_column puts key columns first, in
             ' key_ordinal order, followed by included columns.
             cmd.CommandText = _
- "SELECT i.name AS IndexName, i.index_id, i.is_primary_key, i.is_unique, i.is_unique_constraint, i.type_desc AS TypeDesc, " & _
+ "SELECT i.name AS IndexName, i.index_id, i.is_primary_key, i.is_unique, i.is_unique_constraint, i.type_desc AS TypeDesc, i.filter_definition AS FilterDefinition, " & _
  "       ic.key_ordinal, ic.is_descending_key, ic.is_included_column, c.name AS ColumnName " & _
 "FROM sys.indexes i " & _
 "JOIN sys.tables t ON t.object_id = i.object_id " & _
@@ -95,7 +100,8 @@ Public Class SchemaScripter
                             .IsPk = CBool(r("is_primary_key")), _
                             .IsUnique = CBool(r("is_unique")), _
                             .IsUniqueConstraint = CBool(r("is_unique_constraint")), _
-                            .Clustered = CStr(r("TypeDesc")).ToUpperInvariant() = "CLUSTERED"}
+                            .Clustered = CStr(r("TypeDesc")).ToUpperInvariant() = "CLUSTERED", _
+                            .Filter = SqlTarget.Str(r("FilterDefinition"))}
                         indexes.Add(ixName, ib)
                         order.Add(ixName)
                     End If
@@ -128,6 +134,8 @@ Public Class SchemaScripter
                     If ib.Included.Count > 0 Then
                         sql &= " INCLUDE (" & String.Join(", ", ib.Included) & ")"
                     End If
+                    ' A filtered index keeps its filter, e.g. WHERE ([Code] IS NOT NULL).
+                    If ib.Filter <> "" Then sql &= " WHERE " & ib.Filter
                     schema.IndexSql.Add(sql & ";")
                 End If
             Next
@@ -399,6 +407,7 @@ Public Class SchemaScripter
         Public IsUnique As Boolean
         Public IsUniqueConstraint As Boolean
         Public Clustered As Boolean
+        Public Filter As String
         Public Keys As New List(Of String)()
         Public Included As New List(Of String)()
     End Class

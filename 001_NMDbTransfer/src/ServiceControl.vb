@@ -103,6 +103,8 @@ Public Class ServiceControl
             End If
 
             _log.Info("Stopping service '" & state.Name & "' ...")
+            ' Set when the process of a service that would not stop could not be terminated either.
+            Dim killFailed = False
             Try
                 Using service As New ServiceController(state.Name)
                     ' Stop is only sent from these states. A service already in StopPending is
@@ -125,6 +127,7 @@ Public Class ServiceControl
                         If Not KillServiceProcess(state.Name) Then
                             ' This leaves the loop, so the services after this one in
                             ' ServiceNames are not touched.
+                            killFailed = True
                             Throw New InvalidOperationException("Service '" & state.Name & "' would not stop and its process could not be terminated. Nothing has been changed.")
                         End If
                         _log.Ok("'" & state.Name & "' stopped (process terminated)")
@@ -132,9 +135,10 @@ Public Class ServiceControl
                         _log.Ok("'" & state.Name & "' stopped")
                     End If
                 End Using
-            Catch ex As InvalidOperationException
+            Catch ex As InvalidOperationException When killFailed
                 ' Rethrown as is, so the handler below does not try to terminate the process a
-                ' second time.
+                ' second time. An InvalidOperationException from Stop itself, such as a service
+                ' that rejects the stop control, goes on to the handler below.
                 Throw
             Catch ex As Exception
                 '' the service could not be controlled - end its process by force
@@ -297,10 +301,13 @@ Public Class ServiceControl
             Return
         End If
         Try
-            ' Both lists are read before anything is stopped. Each VDIR element names its app
-            ' and physical path, and each APP element names its pool.
+            ' The lists are read before anything is stopped. Each VDIR element names its app
+            ' and physical path, each APP element names its pool, and each APPPOOL its state.
             Dim vdirs As String = RunAppCmd(appcmd, "list vdir /xml")
             Dim apps As String = RunAppCmd(appcmd, "list app /xml")
+            ' Only pools started before the run are stopped, and so started again afterwards.
+            Dim started As New HashSet(Of String)(System.Xml.Linq.XDocument.Parse(RunAppCmd(appcmd, "list apppool /xml")).Descendants("APPPOOL") _
+                .Where(Function(p) CStr(p.Attribute("state")) = "Started").Select(Function(p) p.Attribute("APPPOOL.NAME").Value), StringComparer.OrdinalIgnoreCase)
             Dim appPool As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             For Each app As System.Xml.Linq.XElement In System.Xml.Linq.XDocument.Parse(apps).Descendants("APP")
                 ' Assigning through the indexer lets a repeated app name overwrite instead of
@@ -315,7 +322,7 @@ Public Class ServiceControl
                 Dim appName As String = If(vdir.Attribute("APP.NAME") IsNot Nothing, vdir.Attribute("APP.NAME").Value, "")
                 ' A substring match that ignores case: "C:\inetpub\notifyme\api" and
                 ' "D:\NotifyMeOld" both qualify.
-                If physicalPath.IndexOf("NotifyMe", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso appPool.ContainsKey(appName) Then
+                If physicalPath.IndexOf("NotifyMe", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso appPool.ContainsKey(appName) AndAlso started.Contains(appPool(appName)) Then
                     toStop.Add(appPool(appName))
                 End If
             Next

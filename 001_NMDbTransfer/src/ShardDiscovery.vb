@@ -53,9 +53,10 @@ Public Class ShardDiscovery
         '' missing bounds are treated as unbounded; the interval is inclusive
         Public Function Intersects(dateFrom As DateTime?, dateTo As DateTime?) As Boolean
             If Not dateFrom.HasValue AndAlso Not dateTo.HasValue Then Return True
-            ' With no start, the shard matches whatever its end. The SensorTables index and
-            ' unregistered sensor shards, whose start is never set, always qualify.
-            If Not RangeStart.HasValue Then Return True
+            ' With no start, only the end can rule the shard out. The SensorTables index, with
+            ' no end either, always qualifies; an unregistered sensor shard whose end lies before
+            ' dateFrom does not.
+            If Not RangeStart.HasValue Then Return Not (dateFrom.HasValue AndAlso RangeEnd.HasValue AndAlso RangeEnd.Value < dateFrom.Value)
             If dateTo.HasValue AndAlso RangeStart.Value > dateTo.Value Then Return False
             ' The bounds are inclusive: a shard ending 2023-07-01 00:00 matches a dateFrom of
             ' exactly 2023-07-01.

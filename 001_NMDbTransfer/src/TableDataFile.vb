@@ -263,6 +263,8 @@ Public NotInheritable Class TableDataFile
         Private _closed As Boolean
         Private _rowsRead As Long
         Private _declaredCount As Long = -1
+        ' The first row marker, when HasRows has read it ahead of Read; -1 when none is held.
+        Private _aheadMarker As Integer = -1
 
         Public ReadOnly Property TableName As String ' header table name
         Public ReadOnly Property Columns As IList(Of ColumnInfo)
@@ -323,7 +325,9 @@ Public NotInheritable Class TableDataFile
         Public Overrides Function Read() As Boolean
             ' Write puts 0x01 before each row and 0x00 once at the end. Any non-zero byte here is
             ' taken as a row.
-            If _r.ReadByte() = 0 Then
+            Dim marker As Integer = If(_aheadMarker >= 0, _aheadMarker, _r.ReadByte())
+            _aheadMarker = -1
+            If marker = 0 Then
                 'End of row stream and declared row count.
                 _declaredCount = _r.ReadInt64()
                 Return False
@@ -483,7 +487,9 @@ Public NotInheritable Class TableDataFile
         End Property
         Public Overrides ReadOnly Property HasRows As Boolean
             Get
-                Return True
+                ' Before the first Read the first marker is read ahead: 0 means an empty table.
+                If _rowsRead = 0 AndAlso _declaredCount < 0 AndAlso _aheadMarker < 0 Then _aheadMarker = _r.ReadByte()
+                Return _rowsRead > 0 OrElse _aheadMarker > 0
             End Get
         End Property
         Public Overrides ReadOnly Property IsClosed As Boolean

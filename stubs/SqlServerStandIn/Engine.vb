@@ -187,29 +187,31 @@ Public Class Engine
             Next
             Return r
         End If
-        If c.Contains("AS IsComputed FROM sys.tables t") Then
+        If c.Contains("AS IsPersisted FROM sys.tables t") Then
             Dim r As New ResultSet(Int("column_id"), NVar("ColumnName"), NVar("TypeName"), New ColDef("MaxLength", "smallint", 2), New ColDef("Precision", "tinyint", 1), New ColDef("Scale", "tinyint", 1),
-                                   Bit("IsNullable"), NVar("CollationName"), Int("IsIdentity"), New ColDef("IdentitySeed", "bigint", 8), New ColDef("IdentityIncrement", "bigint", 8), NVar("DefaultName"), NVar("DefaultDefinition", 4000), Bit("IsComputed"))
+                                   Bit("IsNullable"), NVar("CollationName"), Int("IsIdentity"), New ColDef("IdentitySeed", "bigint", 8), New ColDef("IdentityIncrement", "bigint", 8), NVar("DefaultName"), NVar("DefaultDefinition", 4000), Bit("IsComputed"),
+                                   NVar("ComputedDefinition", 4000), Bit("IsPersisted"))
             Dim t = Db.Table(CStr(Param("@t")))
             If t IsNot Nothing Then
                 For Each col In t.Columns
                     r.Rows.Add({col.ColumnId, col.Name, col.Type, col.MaxLength, col.Precision, col.Scale, col.Nullable, col.Collation, If(col.IsIdentity, 1, 0),
-                                If(col.IsIdentity, col.Seed, 0L), If(col.IsIdentity, col.Increment, 0L), col.DefaultName, col.DefaultDefinition, False})
+                                If(col.IsIdentity, col.Seed, 0L), If(col.IsIdentity, col.Increment, 0L), col.DefaultName, col.DefaultDefinition, col.Computed IsNot Nothing,
+                                col.Computed, If(col.Computed Is Nothing, Nothing, CObj(col.Persisted))})
                 Next
             End If
             Return r
         End If
         If c.Contains("FROM sys.indexes i JOIN sys.tables t") Then
-            Dim r As New ResultSet(NVar("IndexName"), Int("index_id"), Bit("is_primary_key"), Bit("is_unique"), Bit("is_unique_constraint"), NVar("TypeDesc", 60),
+            Dim r As New ResultSet(NVar("IndexName"), Int("index_id"), Bit("is_primary_key"), Bit("is_unique"), Bit("is_unique_constraint"), NVar("TypeDesc", 60), NVar("FilterDefinition", 4000),
                                    New ColDef("key_ordinal", "tinyint", 1), Bit("is_descending_key"), Bit("is_included_column"), NVar("ColumnName"))
             Dim t = Db.Table(CStr(Param("@t")))
             If t IsNot Nothing Then
                 For Each ix In t.Indexes.OrderBy(Function(x) x.IndexId)
                     For k = 0 To ix.Keys.Count - 1
-                        r.Rows.Add({ix.Name, ix.IndexId, ix.IsPrimaryKey, ix.IsUnique, ix.IsUniqueConstraint, If(ix.Clustered, "CLUSTERED", "NONCLUSTERED"), k + 1, ix.Keys(k).Item2, False, ix.Keys(k).Item1})
+                        r.Rows.Add({ix.Name, ix.IndexId, ix.IsPrimaryKey, ix.IsUnique, ix.IsUniqueConstraint, If(ix.Clustered, "CLUSTERED", "NONCLUSTERED"), ix.Filter, k + 1, ix.Keys(k).Item2, False, ix.Keys(k).Item1})
                     Next
                     For Each inc In ix.Included
-                        r.Rows.Add({ix.Name, ix.IndexId, ix.IsPrimaryKey, ix.IsUnique, ix.IsUniqueConstraint, If(ix.Clustered, "CLUSTERED", "NONCLUSTERED"), 0, False, True, inc})
+                        r.Rows.Add({ix.Name, ix.IndexId, ix.IsPrimaryKey, ix.IsUnique, ix.IsUniqueConstraint, If(ix.Clustered, "CLUSTERED", "NONCLUSTERED"), ix.Filter, 0, False, True, inc})
                     Next
                 Next
             End If
@@ -241,7 +243,7 @@ Public Class Engine
             Dim r As New ResultSet(NVar("name"))
             Dim t = Db.Table(CStr(Param("@t")))
             If t IsNot Nothing Then
-                For Each col In t.Columns : r.Rows.Add({col.Name}) : Next
+                For Each col In t.Columns.Where(Function(x) x.Computed Is Nothing) : r.Rows.Add({col.Name}) : Next
             End If
             Return r
         End If
@@ -291,10 +293,11 @@ Public Class Engine
     Private Function Statement(c As String) As Object
         Dim opt = RegexOptions.IgnoreCase
         Dim m As Match
-        m = Regex.Match(c, "^CREATE (UNIQUE )?(CLUSTERED |NONCLUSTERED )?INDEX " & Ident & " ON " & Name & " ?\((.*?)\)( INCLUDE ?\((.*?)\))?$", opt)
+        m = Regex.Match(c, "^CREATE (UNIQUE )?(CLUSTERED |NONCLUSTERED )?INDEX " & Ident & " ON " & Name & " ?\((.*?)\)( INCLUDE ?\((.*?)\))?( WHERE (.*))?$", opt)
         If m.Success Then
             Dim t = Tbl(m.Groups(4).Value)
             t.Indexes.Add(MakeIndex(t, Unq(m.Groups(3).Value), m.Groups(5).Value, m.Groups(2).Value, m.Groups(1).Success, False, False, m.Groups(7).Value))
+            If m.Groups(9).Success Then t.Indexes.Last().Filter = m.Groups(9).Value
             Return Nothing
         End If
         m = Regex.Match(c, "^ALTER TABLE " & Name & " ADD CONSTRAINT " & Ident & " (UNIQUE|PRIMARY KEY) ?(CLUSTERED|NONCLUSTERED)? ?\((.*?)\)$", opt)
@@ -454,7 +457,9 @@ Public Class Engine
         If ix.Clustered Then ix.IndexId = 1
         For Each k In SplitTop(keys)
             Dim km = Regex.Match(k.Trim(), "^" & Ident & "(\s+(ASC|DESC))?$", RegexOptions.IgnoreCase)
-            ix.Keys.Add(Tuple.Create(t.Columns(t.ColumnIndex(Unq(km.Groups(1).Value))).Name, km.Groups(3).Value.ToUpperInvariant() = "DESC"))
+            Dim i = t.ColumnIndex(Unq(km.Groups(1).Value))
+            If i < 0 Then Throw New ServerError(1911, $"Column name '{Unq(km.Groups(1).Value)}' does not exist in the target table or view.")
+            ix.Keys.Add(Tuple.Create(t.Columns(i).Name, km.Groups(3).Value.ToUpperInvariant() = "DESC"))
         Next
         If included <> "" Then ix.Included.AddRange(SplitTop(included).Select(Function(x) Unq(x)))
         Return ix
@@ -503,6 +508,12 @@ Public Class Engine
         Dim constraints As New List(Of String)
         For Each part In SplitTop(m.Groups(2).Value)
             If Regex.IsMatch(part, "^CONSTRAINT\s", RegexOptions.IgnoreCase) Then constraints.Add(part) : Continue For
+            ' A computed column keeps its definition; the stand-in evaluates no expression, so it reads as a NULL nvarchar.
+            Dim am = Regex.Match(part, "^" & Ident & "\s+AS\s+(.*?)(\s+PERSISTED)?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If am.Success Then
+                t.Columns.Add(New Column With {.Name = Unq(am.Groups(1).Value), .ColumnId = t.Columns.Count + 1, .Type = "nvarchar", .MaxLength = 8000, .Computed = am.Groups(2).Value, .Persisted = am.Groups(3).Success})
+                Continue For
+            End If
             Dim cm = Regex.Match(part, "^" & Ident & "\s+" & Ident & "\s*(\(\s*(max|\d+)\s*(,\s*(\d+)\s*)?\))?(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim col = MakeColumn(Unq(cm.Groups(1).Value), Unq(cm.Groups(2).Value), cm.Groups(4).Value, cm.Groups(6).Value)
             col.ColumnId = t.Columns.Count + 1

@@ -161,6 +161,9 @@ Public Class Column
     Public Increment As Long = 1
     Public DefaultName As String
     Public DefaultDefinition As String
+    ''' <summary>A computed column's definition, Nothing for a stored column.</summary>
+    Public Computed As String
+    Public Persisted As Boolean
 End Class
 
 <Serializable>
@@ -174,6 +177,8 @@ Public Class Index
     Public Clustered As Boolean
     Public Keys As New List(Of Tuple(Of String, Boolean))
     Public Included As New List(Of String)
+    ''' <summary>A filtered index's WHERE predicate, Nothing when it has none.</summary>
+    Public Filter As String
 End Class
 
 <Serializable>
