@@ -59,6 +59,9 @@ Public Class CodeExTests
         Assert.Equal(2, b.Count)
         Assert.False(w.IsPropertyType(Of String)("Missing"))
         Assert.Equal(GetType(Integer), Discover.GetPropertyType(Of Thing)("Count"))
+        For Each type In {GetType(Short), GetType(Byte), GetType(Single), GetType(Double)}
+            Assert.IsType(type, Discover.GetDefaultValue(type))
+        Next
     End Sub
 
     Public Class SiteSettings
@@ -94,9 +97,26 @@ Public Class CodeExTests
         End Property
     End Class
 
-    Private Shared Function Key() As RegistryKey
+    ''' <summary>
+    ''' The settings' key, opened afresh for each value and closed: under Mono a key left open stops
+    ''' seeing the registry once another key on the same path is closed, as the settings close theirs.
+    ''' </summary>
+    Private Class TestKey
+        Public Function GetValue(name As String) As Object
+            Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\CodeExTests")
+                Return k.GetValue(name)
+            End Using
+        End Function
+        Public Sub SetValue(name As String, value As Object)
+            Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\CodeExTests")
+                k.SetValue(name, value)
+            End Using
+        End Sub
+    End Class
+
+    Private Shared Function Key() As TestKey
         Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\CodeExTests", False)
-        Return Registry.LocalMachine.CreateSubKey("SOFTWARE\CodeExTests")
+        Return New TestKey
     End Function
 
     <Fact>
@@ -105,7 +125,14 @@ Public Class CodeExTests
         Dim s As New SiteSettings With {.ShouldWrite = False, .SiteName = "Site A"}
         s.Station = "North"
         s.Secret = "pw"
-        s.Since = #3/4/2021 5:06:07 AM#
+        ' A culture whose date separator is "." still writes the date as the getter parses it.
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            s.Since = #3/4/2021 5:06:07 AM#
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
         Assert.Null(k.GetValue("Station"))
         s.SaveAll()
         Assert.Equal("North", k.GetValue("Station"))

@@ -83,12 +83,13 @@ Public MustInherit Class LMRegistry
         Try
             ' Any failure, such as no access or a value that is not binary, returns an empty
             ' string.
-            Dim reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
-            Dim val As Byte() = CType(reg.GetValue(KeyName), Byte())
-            If Not val Is Nothing Then
-                Return SolvoTra.DecryptasString(val, "", "")
-            Else : Return ""
-            End If
+            Using reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
+                Dim val As Byte() = CType(reg.GetValue(KeyName), Byte())
+                If Not val Is Nothing Then
+                    Return SolvoTra.DecryptasString(val, "", "")
+                Else : Return ""
+                End If
+            End Using
         Catch ex As Exception
             Return ""
         End Try
@@ -119,12 +120,14 @@ Public MustInherit Class LMRegistry
         Try
 
             ' CreateSubKey needs write access to HKEY_LOCAL_MACHINE. If it throws, the key is
-            ' opened read-only instead.
+            ' opened read-only instead, and a key that does not exist then reads as no value.
             reg = Registry.LocalMachine.CreateSubKey(RegPath)
         Catch ex As Exception
             reg = Registry.LocalMachine.OpenSubKey(RegPath, False)
         End Try
-        Return reg.GetValue(KeyName)
+        Using reg
+            Return reg?.GetValue(KeyName)
+        End Using
     End Function
     ''' <summary>
     ''' When ShouldWrite is True, the raw registry value is returned and defaultvalue is ignored. A
@@ -276,20 +279,22 @@ Public MustInherit Class LMRegistry
             Exit Sub
         End If
         Dim b() As Byte = GetEncryptedBytes(Value)
-        Dim reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
+        Using reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
 
-        reg.SetValue(prop, b)
+            reg.SetValue(prop, b)
+        End Using
 
     End Sub
     Protected dictEcrypt As New Dictionary(Of String, String)
     Protected Sub WriteLongDate(Value As Date, <CallerMemberName> Optional prop As String = Nothing)
 
-        Write(Format(Value, Dates.Standard.AusLongDate), prop)
+        ' Written in the invariant culture, as the getters parse it, so "/" stays "/".
+        Write(Value.ToString(Dates.Standard.AusLongDate, Globalization.CultureInfo.InvariantCulture), prop)
 
     End Sub
     Protected Sub WriteShortDate(Value As Date, <CallerMemberName> Optional prop As String = Nothing)
 
-        Write(Format(Value, Dates.Standard.AusShortDate), prop)
+        Write(Value.ToString(Dates.Standard.AusShortDate, Globalization.CultureInfo.InvariantCulture), prop)
 
     End Sub
 
@@ -301,8 +306,9 @@ Public MustInherit Class LMRegistry
 
 
         If ShouldWrite = True Then
-            Dim reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
-            reg.SetValue(prop, Value)
+            Using reg As RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(RegPath)
+                reg.SetValue(prop, Value)
+            End Using
         Else
             If dictObj.ContainsKey(prop) Then
                 dictObj(prop) = Value
@@ -337,33 +343,36 @@ Public MustInherit Class LMRegistry
     Public Overridable Sub SaveAll()
         Dim o As Object
         Dim pdc = STypes.Discover.GetWrapper(Me.GetType)
+        ' One key, opened once for every entry and closed at the end.
+        Using reg As RegistryKey = Registry.LocalMachine.CreateSubKey(RegPath)
 
-        For Each ss In dictObj.Keys
-            o = dictObj(ss)
-            If o IsNot Nothing Then
-                Registry.LocalMachine.CreateSubKey(RegPath).SetValue(ss, o)
-                Continue For
-            End If
-            o = pdc.GetValue(ss, Me)
-            If o IsNot Nothing Then
-                Registry.LocalMachine.CreateSubKey(RegPath).SetValue(ss, o)
-            Else
-                Registry.LocalMachine.CreateSubKey(RegPath).SetValue(ss, "")
+            For Each ss In dictObj.Keys
+                o = dictObj(ss)
+                If o IsNot Nothing Then
+                    reg.SetValue(ss, o)
+                    Continue For
+                End If
+                o = pdc.GetValue(ss, Me)
+                If o IsNot Nothing Then
+                    reg.SetValue(ss, o)
+                Else
+                    reg.SetValue(ss, "")
 
-            End If
+                End If
 
-        Next
+            Next
 
-        For Each ss In dictEcrypt.Keys
+            For Each ss In dictEcrypt.Keys
 
-            Dim b() As Byte = GetEncryptedBytes(dictEcrypt(ss))
-            If b IsNot Nothing Then
-                Registry.LocalMachine.CreateSubKey(RegPath).SetValue(ss, b)
-            Else
-                Registry.LocalMachine.CreateSubKey(RegPath).SetValue(ss, "")
-            End If
+                Dim b() As Byte = GetEncryptedBytes(dictEcrypt(ss))
+                If b IsNot Nothing Then
+                    reg.SetValue(ss, b)
+                Else
+                    reg.SetValue(ss, "")
+                End If
 
-        Next
+            Next
+        End Using
     End Sub
 
     ''' <summary>

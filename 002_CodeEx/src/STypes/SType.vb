@@ -53,12 +53,12 @@ Public Class Discover
     Public Shared Function GetDefaultValue(stype As Type) As Object
 
         If stype Is GetType(Integer) Then Return 0
-        If stype Is GetType(Short) Then Return 0
+        If stype Is GetType(Short) Then Return CShort(0)
         If stype Is GetType(String) Then Return ""
         If stype Is GetType(Boolean) Then Return False
-        If stype Is GetType(Double) Then Return 0
-        If stype Is GetType(Single) Then Return 0
-        If stype Is GetType(Byte) Then Return 0
+        If stype Is GetType(Double) Then Return 0.0
+        If stype Is GetType(Single) Then Return 0.0F
+        If stype Is GetType(Byte) Then Return CByte(0)
 
         Return Nothing
 
