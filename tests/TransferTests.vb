@@ -161,12 +161,10 @@ Public Class TransferTests
         Using log As New RunLog("test")
             NativeBackup.CreateEmptyDatabase(t, "SchemaFrom", log)
             NativeBackup.CreateEmptyDatabase(t, "SchemaTo", log)
+            _f.Scalar("SchemaFrom", "CREATE TABLE [Q] ([Id] [int] NOT NULL, [Qty] [int] NULL, [Twice] AS ([Qty]*(2)) PERSISTED)")
+            _f.Scalar("SchemaFrom", "CREATE UNIQUE NONCLUSTERED INDEX [IX_Q_Twice] ON [Q] ([Twice] ASC) WHERE ([Qty] IS NOT NULL)")
             Dim script As String
             Using c = t.Open("SchemaFrom")
-                For Each stmt In {"CREATE TABLE [Q] ([Id] [int] NOT NULL, [Qty] [int] NULL, [Twice] AS ([Qty]*(2)) PERSISTED)",
-                                  "CREATE UNIQUE NONCLUSTERED INDEX [IX_Q_Twice] ON [Q] ([Twice] ASC) WHERE ([Qty] IS NOT NULL)"}
-                    Using cmd = c.CreateCommand() : cmd.CommandText = stmt : cmd.ExecuteNonQuery() : End Using
-                Next
                 script = SchemaScripter.BuildScript({New SchemaScripter(c).Script("Q")})
             End Using
             Using c = t.Open("SchemaTo")
