@@ -55,7 +55,7 @@ Public Class StandInFixture
     End Function
 
     Public Shared Function RunProgram(args As String()) As Tuple(Of Integer, String)
-        Dim exe = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "001_NMDbTransfer", "src", "bin", "Debug", "net48", "NMDbTransfer.exe"))
+        Dim exe = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "NMDbTransfer", "src", "bin", "Debug", "net48", "NMDbTransfer.exe"))
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & String.Join(" ", args.Select(Function(a) """" & a & """"))) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         SqlConnection.ClearAllPools()
