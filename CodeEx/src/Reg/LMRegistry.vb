@@ -111,11 +111,6 @@ Public MustInherit Class LMRegistry
 
 
     Protected Overridable Function ReadFromReg(KeyName As String) As Object
-
-
-        If KeyName.ToUpper = "PASSWORDV8" Then
-
-        End If
         Dim reg As RegistryKey
         Try
 
@@ -147,8 +142,6 @@ Public MustInherit Class LMRegistry
             If tst Is Nothing Then
                 dictObj.Add(prop, defaultvalue)
             Else
-                tst.ToString()
-
                 ' An empty stored value is cached as the default, the same as a missing one.
                 If tst.ToString = "" Then
                     dictObj.Add(prop, defaultvalue)
@@ -253,7 +246,7 @@ Public MustInherit Class LMRegistry
                 Dim o As t = CType([Enum].Parse(GetType(t), ss), t)
                 If o Is Nothing Then
                     Return defaultval
-                Else : Return CType(o, t)
+                Else : Return o
                 End If
             Catch ex As Exception
                 Return defaultval
