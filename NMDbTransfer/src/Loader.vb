@@ -109,11 +109,11 @@ Public Class Loader
         ' blocks. For example, "15.0.2000.5" gives major 15 and minor 0.
         If sv.Length >= 2 Then Integer.TryParse(sv(0), srcMajor) : Integer.TryParse(sv(1), srcMinor)
 
-        Dim binaries = DatabasesToLoad(m)
+        Dim toLoad = DatabasesToLoad(m)
         ' Only native restores are checked, major first and then minor. Target 14.x under source
         ' 15.0 blocks, and so does 15.0 under 15.4. Table-mode packages pass whatever the
         ' versions.
-        If binaries.Any(Function(d) d.Kind = "Native") AndAlso
+        If toLoad.Any(Function(d) d.Kind = "Native") AndAlso
            (t.Info.Major < srcMajor OrElse (t.Info.Major = srcMajor AndAlso t.Info.Minor < srcMinor)) Then
             result.Blockers.Add("Target SQL Server " & t.Info.ProductVersion & " is older than the source " & m.SourceProductVersion & ": a native backup cannot be restored downwards. Extract again in table-by-table mode.")
         End If
@@ -167,7 +167,7 @@ Public Class Loader
                 End If
             Else
                 result.Lines.Add("    " & de.Tables.Count & " tables, " & de.Tables.Sum(Function(x) x.RowCount).ToString("N0") & " rows; each table is emptied and reloaded" & If(_o.CreateMissingTables, ", missing tables are created", ""))
-                For Each x In de.Tables.Where(Function(a2) a2.MachineSpecific)
+                For Each x In de.Tables.Where(Function(tbl) tbl.MachineSpecific)
                     result.Warnings.Add(targetName & "." & x.Name & " is machine-specific and WILL be replaced with the package's rows (table mode).")
                 Next
             End If
@@ -332,7 +332,7 @@ Public Class Loader
                 Dim archName = If(String.IsNullOrWhiteSpace(_o.ArchiveDatabaseName), m.Archiving.ArchivingDatabase, _o.ArchiveDatabaseName)
                 ' Uses the registry view where the settings were found, otherwise 64-bit. A
                 ' missing or unparseable date is written as 1 January 1900.
-                RegistryDiscovery.WriteArchiving(If(rs.Found, CType(rs.View, RegistryView), RegistryView.Registry64), archName, m.Archiving.ArchivePeriodMonths, m.Archiving.LastArchivedPK, If(lad.HasValue, lad.Value, New DateTime(1900, 1, 1)), _log)
+                RegistryDiscovery.WriteArchiving(If(rs.Found, rs.View, RegistryView.Registry64), archName, m.Archiving.ArchivePeriodMonths, m.Archiving.LastArchivedPK, If(lad.HasValue, lad.Value, New DateTime(1900, 1, 1)), _log)
             End If
         Finally
             ' Staged copies are removed even after a failure or cancel. Delete errors are ignored
@@ -433,7 +433,7 @@ Public Class Loader
         Dim tableNames = d.Tables.Select(Function(x) x.Name).ToList()
         ' This is re-checked after the script. Any table still missing aborts before a single
         ' table is emptied.
-        Dim missing = tableNames.Where(Function(n2) Not imp.TableExists(n2)).ToList()
+        Dim missing = tableNames.Where(Function(tableName) Not imp.TableExists(tableName)).ToList()
         If missing.Count > 0 Then Throw New InvalidOperationException("Tables missing on the target " & name & ": " & String.Join(", ", missing) & ". Enable 'create missing tables' or add them first.")
 
         ' Constraints are disabled so tables can be emptied and reloaded in package order. The
