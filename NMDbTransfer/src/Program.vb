@@ -9,14 +9,14 @@ Imports System.Runtime.InteropServices
 '''
 '''   NMDbTransfer extract --server HOST --user sa --pass SECRET ^
 '''                        --db NotifyMe --archive NotifyMeArchive --mode whole ^
-'''                        --out C:\out\nm_1213.nmx
+'''                        --out C:\out\nm_1213.nmdb
 '''
 '''   NMDbTransfer extract --server HOST --user sa --pass SECRET ^
 '''                        --db NotifyMe --mode reports --from 2019-11-01 --to 2021-01-01 ^
-'''                        --out C:\out\nm_int.nmx
+'''                        --out C:\out\nm_int.nmdb
 '''
 '''   NMDbTransfer load --server LIVEPC --user sa --pass SECRET ^
-'''                     --package C:\out\nm_1213.nmx --live-name NotifyMeClient --force
+'''                     --package C:\out\nm_1213.nmdb --live-name NotifyMeClient --force
 '''
 ''' When running from the GUI the form owns the connection + progress UI;
 ''' the CLI is for unattended operation.
@@ -146,8 +146,8 @@ Public Module Program
                         opts.HostStagingFolder = t.StagingFolderOnHost
 
                         ' With CancellationToken.None, CLI runs cannot be cancelled once started.
-                        Dim x As New Extractor(opts, log, p, System.Threading.CancellationToken.None)
-                        x.Run()
+                        Dim extractor As New Extractor(opts, log, p, System.Threading.CancellationToken.None)
+                        extractor.Run()
 
                     Case "load"
                         Dim opts As New Loader.Options With {.Target = t}
