@@ -287,16 +287,16 @@ Public Class Extractor
                 For Each tg In sch.TriggerNames : de.Triggers.Add(p.Table & "." & tg) : Next
             Next
             Dim schemaEntry = $"databases/{db}/schema.sql"
-            Dim sw = TableExporter.WriteTextEntry(zip, schemaEntry, SchemaScripter.BuildScript(schemas))
+            Dim schemaWritten = TableExporter.WriteTextEntry(zip, schemaEntry, SchemaScripter.BuildScript(schemas))
             de.SchemaEntry = schemaEntry
-            m.Entries.Add(New PackageManifest.FileEntry() With {.Path = schemaEntry, .Sha256 = sw.Sha256, .Bytes = sw.Bytes})
+            m.Entries.Add(New PackageManifest.FileEntry() With {.Path = schemaEntry, .Sha256 = schemaWritten.Sha256, .Bytes = schemaWritten.Bytes})
 
             Dim idx = 0
             For Each p In plan
                 _cancel.ThrowIfCancellationRequested()
                 idx += 1
                 Dim where = ReportSubset.WhereFor(p, _o.DateFrom, _o.DateTo)
-                Dim entry = $"databases/{db}/tables/{p.Table}.nmdt"
+                Dim entry = $"databases/{db}/tables/{p.Table}{TableDataFile.Extension}"
                 ' Percent is the table count done so far, e.g. table 3 of 12 gives 25.
                 Report($"Export {db}", $"({idx}/{plan.Count}) {p.Table}{If(where <> "", " [ranged]", "")}", idx * 100 \ plan.Count)
                 ' The date range is passed only when a WHERE clause applies, so unranged

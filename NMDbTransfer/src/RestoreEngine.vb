@@ -65,10 +65,10 @@ Public Class MachineConfigSnapshot
                         ' entries than AllTables. Reapply reloads only the tables that have
                         ' entries.
                         If target.TableExists(cn, table) Then
-                            ' The entry name table & ".nmdt" must stay in step with Reapply, which
-                            ' finds tables by entry name without extension and opens entries with
-                            ' GetEntry(t & ".nmdt").
-                            Dim entry = TableExporter.ExportTable(cn, table, "", Nothing, Nothing, z, table & ".nmdt", Nothing)
+                            ' The entry name table & TableDataFile.Extension must stay in step with
+                            ' Reapply, which finds tables by entry name without extension and opens
+                            ' entries with GetEntry(t & TableDataFile.Extension).
+                            Dim entry = TableExporter.ExportTable(cn, table, "", Nothing, Nothing, z, table & TableDataFile.Extension, Nothing)
                             captured.Add(New CapturedTable With {.Table = table, .RowCount = entry.RowCount})
                             log.Info("Machine config captured: " & table & " (" & entry.RowCount & " rows)")
                         End If
@@ -121,7 +121,7 @@ Public Class MachineConfigSnapshot
                     ' Parents before children on the way back in.
                     For Each t In ParentTables.Concat(ChildTables).Where(
                             Function(x) reload.Contains(x, StringComparer.OrdinalIgnoreCase))
-                        Using s = z.GetEntry(t & ".nmdt").Open()
+                        Using s = z.GetEntry(t & TableDataFile.Extension).Open()
                             Dim rows = imp.LoadTable(t, s, Nothing)
                             log.Ok("Machine config re-applied: " & t & " (" & rows & " rows)")
                         End Using

@@ -23,18 +23,18 @@ Public Class RunLog
         Public Property Text As String
         Public Overrides Function ToString() As String
 
-            Dim ps As String
+            Dim tag As String
             Select Case Kind
-                Case Level.Ok : ps = "  OK "
-                Case Level.Warn : ps = "WARN "
-                Case Level.Error : ps = "ERROR"
-                Case Level.Sql : ps = " SQL "
-                Case Else : ps = "     "
+                Case Level.Ok : tag = "  OK "
+                Case Level.Warn : tag = "WARN "
+                Case Level.Error : tag = "ERROR"
+                Case Level.Sql : tag = " SQL "
+                Case Else : tag = "     "
             End Select
 
             ' The fixed five-character level tags keep the text column aligned, e.g.
             ' "14:03:07.250 WARN  Disk low".
-            Return Time.ToString("HH:mm:ss.fff") & " " & ps & " " & Text
+            Return Time.ToString("HH:mm:ss.fff") & " " & tag & " " & Text
         End Function
     End Class
 
