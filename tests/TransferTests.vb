@@ -152,6 +152,23 @@ Public Class TransferTests
                 bytes(bytes.Length - 8) = 2
                 Assert.Throws(Of InvalidDataException)(Function() imp.LoadTable("P", New MemoryStream(bytes)))
             End Using
+
+            ' A column the target computes is left to it; one the target lacks is still refused.
+            _f.Scalar("FkRules", "CREATE TABLE [Q] ([Id] [int] IDENTITY(1,1) NOT NULL, [Qty] [int] NOT NULL, [Twice] AS ([Qty]*(2)))")
+            dt = New DataTable()
+            dt.Columns.Add("Id", GetType(Integer))
+            dt.Columns.Add("Qty", GetType(Integer))
+            dt.Columns.Add("Twice", GetType(Integer))
+            dt.Rows.Add(7, 3, 6)
+            Using ms As New MemoryStream()
+                TableDataFile.Write(dt.CreateDataReader(), "Q", ms)
+                Assert.Equal(1L, imp.LoadTable("Q", New MemoryStream(ms.ToArray())))
+                Assert.Equal(3, CInt(_f.Scalar("FkRules", "SELECT Qty FROM Q WHERE Id = 7")))
+                dt.Columns.Add("Gone", GetType(Integer))
+                ms.SetLength(0)
+                TableDataFile.Write(dt.CreateDataReader(), "Q", ms)
+                Assert.Contains("lacks: Gone.", Assert.Throws(Of InvalidOperationException)(Function() imp.LoadTable("Q", New MemoryStream(ms.ToArray()))).Message)
+            End Using
         End Using
     End Sub
 

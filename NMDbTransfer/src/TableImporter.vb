@@ -28,15 +28,16 @@ Public Class TableImporter
         End Using
     End Function
 
-    ''' <summary>Names of the target table's non-computed columns, in
-    '''   column order.</summary>
-    Public Function TargetColumns(table As String) As List(Of String)
+    ''' <summary>Names of the target table's non-computed columns (its computed
+    '''   ones when computed is set), in column order.</summary>
+    Public Function TargetColumns(table As String, Optional computed As Boolean = False) As List(Of String)
         Dim out As New List(Of String)
         Using con = _target.Open(_database),
               cmd = con.CreateCommand()
-            ' The table is matched by name only, not by schema. Computed columns are left out
-            ' because they cannot be inserted.
+            ' The table is matched by name only, not by schema. Computed columns are listed
+            ' apart because they cannot be inserted.
             cmd.CommandText = "SELECT c.name FROM sys.columns c JOIN sys.tables t ON t.object_id = c.object_id WHERE t.name = @t AND c.is_computed = 0 ORDER BY c.column_id"
+            If computed Then cmd.CommandText = "SELECT c.name FROM sys.computed_columns c JOIN sys.tables t ON t.object_id = c.object_id WHERE t.name = @t ORDER BY c.column_id"
             cmd.Parameters.AddWithValue("@t", table)
             Using rdr = cmd.ExecuteReader()
                 While rdr.Read()
@@ -138,9 +139,12 @@ Public Class TableImporter
         Using reader = New TableDataFile.TableDataReader(data)
             Dim targetCols = New HashSet(Of String)(TargetColumns(table),
                                StringComparer.OrdinalIgnoreCase)
-            ' Only data columns missing on the target are rejected. Target columns absent from the
-            ' data are not checked here.
-            Dim extra = reader.Columns.Where(Function(c) Not targetCols.Contains(c.Name)) _
+            Dim computedCols = New HashSet(Of String)(TargetColumns(table, True),
+                                 StringComparer.OrdinalIgnoreCase)
+            ' Only data columns missing on the target are rejected; one the target computes is
+            ' left unmapped. Target columns absent from the data are not checked here.
+            Dim extra = reader.Columns.Where(Function(c) Not targetCols.Contains(c.Name) AndAlso
+                                                         Not computedCols.Contains(c.Name)) _
                                       .Select(Function(c) c.Name).ToList()
             If extra.Count > 0 Then
                 Throw New InvalidOperationException(
@@ -162,7 +166,7 @@ Public Class TableImporter
                     If progress IsNot Nothing Then _
                         AddHandler bc.SqlRowsCopied,
                             Sub(s, e) progress(e.RowsCopied)
-                    For Each column In reader.Columns
+                    For Each column In reader.Columns.Where(Function(c) Not computedCols.Contains(c.Name))
                         ' Mapping is by name, so the column order in the data need not match the
                         ' target.
                         bc.ColumnMappings.Add(column.Name, column.Name)

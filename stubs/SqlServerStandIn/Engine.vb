@@ -239,11 +239,11 @@ Public Class Engine
             End If
             Return r
         End If
-        If c.StartsWith("SELECT c.name FROM sys.columns c JOIN sys.tables t") Then
+        If c.StartsWith("SELECT c.name FROM sys.columns c JOIN sys.tables t") OrElse c.StartsWith("SELECT c.name FROM sys.computed_columns c JOIN sys.tables t") Then
             Dim r As New ResultSet(NVar("name"))
             Dim t = Db.Table(CStr(Param("@t")))
             If t IsNot Nothing Then
-                For Each col In t.Columns.Where(Function(x) x.Computed Is Nothing) : r.Rows.Add({col.Name}) : Next
+                For Each col In t.Columns.Where(Function(x) (x.Computed IsNot Nothing) = c.Contains("sys.computed_columns")) : r.Rows.Add({col.Name}) : Next
             End If
             Return r
         End If
