@@ -126,7 +126,7 @@ Public Class TransferTests
     End Sub
 
     <Fact>
-    Public Sub TableImporter_ChecksForeignKeysAndDeclaredRowCounts()
+    Public Sub TableImporter_ChecksForeignKeysDeclaredRowCountsAndComputedColumns()
         Dim t = _f.Target()
         Using log As New RunLog("test")
             NativeBackup.CreateEmptyDatabase(t, "FkRules", log)
